@@ -444,6 +444,7 @@ Public Class PPSAPIBase
             textresponse = (New StreamReader(responseReader)).ReadToEnd()
             outData = textresponse
         End If
+        webresponse.Close()
 
         Return outData
 
