@@ -43,7 +43,7 @@ class SyncState:
             key += "&" + cycle["secret"]
         return key
 
-    def family(self, serialno, names):
+    def family(self, names):
         return [{"serialno": name, "name": self.systems[name]["name"]} for name in names]
 
     # registration and sync cycles
@@ -85,7 +85,7 @@ class SyncState:
 
     def sync_family(self, s, action):
         system = self.systems.get(s, {})
-        records = self.family(s, system.get(FAMILY.get(action.lower()), []))
+        records = self.family(system.get(FAMILY.get(action.lower()), []))
         return {"success": True, "records": records} if records else {}
 
     def systems_for_sync(self, servername):
@@ -96,7 +96,7 @@ class SyncState:
         system = self.systems.get(s)
         if not system:
             return {}
-        return {"success": True, "record": {"row": {name: self.family(s, system[name]) for name in LISTS}}}
+        return {"success": True, "record": {"row": {name: self.family(system[name]) for name in LISTS}}}
 
     # transactions and documents, each queued for one receiving system
 
