@@ -148,7 +148,7 @@ Public Class PPSAPIBase
         '    authorise the connection
 
         Dim basedate As Date = "1970-01-01"
-        Dim time As Integer = DateDiff(DateInterval.Second, basedate, Now())
+        Dim time As Integer = DateDiff(DateInterval.Second, basedate, Date.UtcNow)
 
         ' generate a nonce
 

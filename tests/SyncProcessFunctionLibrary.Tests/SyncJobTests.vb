@@ -49,6 +49,23 @@ Public Class SyncJobTests
     End Sub
 
     <Fact>
+    Public Sub Requests_AreStampedWithUtcSecondsInAnyTimeZone()
+        Dim zone As String = Environment.GetEnvironmentVariable("TZ")
+        Environment.SetEnvironmentVariable("TZ", "Asia/Kolkata")
+        TimeZoneInfo.ClearCachedData()
+        Try
+            Dim api As New Global.SyncProcessFunctionLibrary.PPSAPIBase("", "1001", "")
+            api.SetEndpoint("http://sync-dev.example/systems/1001/registration")
+            Dim header As String = api.GenerateHeader()
+            Dim stamp As Long = Long.Parse(header.Split(New String() {"oauth_timestamp="""}, StringSplitOptions.None)(1).Split(""""c)(0))
+            Assert.InRange(stamp, DateTimeOffset.UtcNow.ToUnixTimeSeconds() - 60, DateTimeOffset.UtcNow.ToUnixTimeSeconds())
+        Finally
+            Environment.SetEnvironmentVariable("TZ", zone)
+            TimeZoneInfo.ClearCachedData()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub StartSyncCycle_ReportsEachMismatchAsItsMessage()
         Dim library = NewLibrary()
         Assert.Equal("Error : system not found!", library.StartSyncCycle("9999", "REG-9999", "OFFICE-PC", "anna"))
