@@ -334,9 +334,7 @@ Public Class PPSAPIBase
             If contentType = "application/json" Then
                 Dim serializer As JavaScriptSerializer = New JavaScriptSerializer
                 Dim inputjson As String = serializer.Serialize(formParams)
-                ' Encoding.Default is the machine's ANSI code page, so non-ASCII text depends on
-                ' the system settings.
-                byteData = System.Text.Encoding.Default.GetBytes(inputjson)
+                byteData = System.Text.Encoding.UTF8.GetBytes(inputjson)
                 fileLength = byteData.Length
             Else
                 byteData = System.Text.Encoding.Default.GetBytes(queryData)
