@@ -105,7 +105,7 @@ Public Class PPSAPIBase
     End Function
 
     Function GetAuthString()
-        Return authHeader
+        Return authString
     End Function
 
     ''' <summary>
@@ -160,7 +160,7 @@ Public Class PPSAPIBase
         Dim pos As Integer
         Do
             Characters = "0123456789abcdefghijklmnopqrstuvwxyzABCDEFGHIJKLMNOPQRSTUVWXYZ"
-            rand = New Random()
+            rand = New Random(Guid.NewGuid().GetHashCode())
             generator = New StringBuilder()
 
             For intLoop = 1 To 30
