@@ -193,8 +193,7 @@ Public Class PPSAPIBase
         ' now add the query params if there are some
 
         If queryParams.Count > 0 Then
-            For Each item In queryParams
-                Dim kvitem As KeyValuePair(Of String, Object) = item
+            For Each kvitem As KeyValuePair(Of String, Object) In queryParams
                 paramString += kvitem.Key & "=" + kvitem.Value + "&"
             Next
         End If
@@ -208,7 +207,7 @@ Public Class PPSAPIBase
         signatureBase = method & "&" & inurl & "&" & paramString
 
         '  add the consumer secret to the string
-        Dim signatureKey As Object
+        Dim signatureKey As String
         authString = signatureBase
 
         ' With a sync secret the key has three parts, e.g. "cs&ts&ss"; without one it is "cs&ts".
@@ -220,11 +219,8 @@ Public Class PPSAPIBase
 
         '  hash this
         '  HMAC-SHA1
-        Dim HashPreSig As Object
-        HashPreSig = HashThis(signatureBase, signatureKey)
-
         ' add the required items etc
-        oauthparams.Add("oauth_signature", HashPreSig)
+        oauthparams.Add("oauth_signature", HashThis(signatureBase, signatureKey))
 
         ' create the header
         authHeader = ""    ' initialise
@@ -233,7 +229,7 @@ Public Class PPSAPIBase
             If item.Key.Substring(0, 5) = "oauth" Then
                 ' Each value is URL-encoded and quoted, building up
                 ' oauth_nonce="...",oauth_timestamp="...", and so on.
-                authHeader += item.Key & "=" & Chr(34) + System.Web.HttpUtility.UrlEncode((item.Value)) + Chr(34) & ","
+                authHeader += item.Key & "=" & Chr(34) + System.Web.HttpUtility.UrlEncode(item.Value) + Chr(34) & ","
             End If
         Next
         authHeader = authHeader.Substring(0, authHeader.Length - 1)
@@ -248,15 +244,13 @@ Public Class PPSAPIBase
         ' ASCII turns any non-ASCII character into "?", so the key and base string must be plain
         ' ASCII to match the server's hash.
         Dim encoding As New ASCIIEncoding() 'Unicode is an alternate option
-        Dim SignatureKey As Byte() = encoding.[GetBytes](inSignatureKey)
+        Dim SignatureKey As Byte() = encoding.GetBytes(inSignatureKey)
         Dim SignatureBaseStr As Byte() = encoding.GetBytes(inSignatureBaseStr)
 
-        Dim signature As String
         Dim myhmac As New HMACSHA1(SignatureKey)
         Dim hashvalue As Byte() = myhmac.ComputeHash(SignatureBaseStr)
         ' A 20-byte SHA1 hash always gives 28 Base64 characters.
-        signature = System.Convert.ToBase64String(hashvalue)
-        Return signature
+        Return System.Convert.ToBase64String(hashvalue)
 
     End Function
 
@@ -280,9 +274,7 @@ Public Class PPSAPIBase
         fullUrl = url
 
         '    authorised
-        Dim authorisedheader As Object = Authenticate(url)
-
-        Return authorisedheader
+        Return Authenticate(url)
     End Function
 
     Private Function DataToQueryString() As String
@@ -424,8 +416,7 @@ Public Class PPSAPIBase
             textresponse = (New StreamReader(responseReader)).ReadToEnd()
             ' The response is expected to be a top-level JSON object. MaxJsonLength is raised so
             ' large bodies are not rejected.
-            Dim deserialized = (New JavaScriptSerializer With {.MaxJsonLength = Int32.MaxValue}).Deserialize(Of Dictionary(Of String, Object))(textresponse)
-            outData = deserialized
+            outData = (New JavaScriptSerializer With {.MaxJsonLength = Int32.MaxValue}).Deserialize(Of Dictionary(Of String, Object))(textresponse)
         ElseIf byteDecode Then
             ' In byte mode a 204 response gives Nothing rather than an empty array.
             If CType(webresponse, HttpWebResponse).StatusCode = HttpStatusCode.NoContent Then
@@ -434,8 +425,7 @@ Public Class PPSAPIBase
                 responseReader = webresponse.GetResponseStream()
                 Dim ms As MemoryStream = New MemoryStream
                 responseReader.CopyTo(ms)
-                Dim aryBytes As Byte() = ms.ToArray
-                outData = aryBytes
+                outData = ms.ToArray
             End If
         Else
             responseReader = webresponse.GetResponseStream()
@@ -459,10 +449,10 @@ Public Class PPSAPIBase
         ' the ddMMyyyy suffix.
         Dim logfile As String = sync_folder & "logs\" & inLogFile & sdate & ".txt"
         ' Opened in append mode, so each call adds a line to the day's file.
-        Dim fSaveClass As System.IO.StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(logfile, True)
+        Dim logWriter As System.IO.StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(logfile, True)
         Dim strDateTime As String = dtNow.ToString("dd MM yyyy HH:mm:ss.fff")
-        fSaveClass.WriteLine(inString & " - " & strDateTime)
-        fSaveClass.Close()
+        logWriter.WriteLine(inString & " - " & strDateTime)
+        logWriter.Close()
 
     End Sub
 
