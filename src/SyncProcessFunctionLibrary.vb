@@ -117,7 +117,7 @@ Public Class SyncProcessFunctionLibrary
                     If IsNothing(kvp.Value) Then
                         strueString.AppendFormat("<{0}>{1}</{0}>", kvp.Key, Trim(rsValue)).AppendLine()
                     Else
-                        strueString.AppendFormat("<{0}>{1}</{0}>", kvp.Key, Trim(kvp.Value).ToString).AppendLine()
+                        strueString.AppendFormat("<{0}>{1}</{0}>", kvp.Key, Trim(kvp.Value)).AppendLine()
                     End If
                 Next
                 strueString.AppendLine("</table>")
@@ -205,7 +205,7 @@ Public Class SyncProcessFunctionLibrary
                         If IsNothing(kvp.Value) Then
                             strueString.AppendFormat("<{0}>{1}</{0}>", kvp.Key, Trim(rsValue)).AppendLine()
                         Else
-                            strueString.AppendFormat("<{0}>{1}</{0}>", kvp.Key, Trim(kvp.Value).ToString).AppendLine()
+                            strueString.AppendFormat("<{0}>{1}</{0}>", kvp.Key, Trim(kvp.Value)).AppendLine()
                         End If
                     Next
                     strueString.AppendLine("</table>")
@@ -333,7 +333,7 @@ Public Class SyncProcessFunctionLibrary
             pAPI.SetRoute(String.Format("/systems/{0}/receiver/{1}/documents/{2}/chunk", strSerialNo, strReceiverID, strDocumentID))
             pAPI.SetContentType(strMimeType)
             Const CHUNK_LIMIT As Integer = 1048576 '1MB chunk size
-            Dim chunk((CHUNK_LIMIT)) As Byte
+            Dim chunk(CHUNK_LIMIT) As Byte
 
             Using docStream As Stream = System.IO.File.OpenRead(Path.Combine(strPPSDocumentsPath, strDocumentPath))
 
@@ -438,7 +438,7 @@ Public Class SyncProcessFunctionLibrary
                         If IsNothing(kvp.Value) Then
                             strueString.AppendFormat("<{0}>{1}</{0}>", kvp.Key, Trim(strTValue)).AppendLine()
                         Else
-                            strueString.AppendFormat("<{0}>{1}</{0}>", kvp.Key, Trim(kvp.Value).ToString).AppendLine()
+                            strueString.AppendFormat("<{0}>{1}</{0}>", kvp.Key, Trim(kvp.Value)).AppendLine()
                         End If
                     Next
                     strueString.AppendLine("</table>")
@@ -484,7 +484,7 @@ Public Class SyncProcessFunctionLibrary
                         If IsNothing(kvp.Value) Then
                             strueString.AppendFormat("<{0}>{1}</{0}>", kvp.Key, Trim(strTValue)).AppendLine()
                         Else
-                            strueString.AppendFormat("<{0}>{1}</{0}>", kvp.Key, Trim(kvp.Value).ToString).AppendLine()
+                            strueString.AppendFormat("<{0}>{1}</{0}>", kvp.Key, Trim(kvp.Value)).AppendLine()
                         End If
                     Next
                     strueString.AppendLine("</table>")
@@ -634,9 +634,8 @@ ByVal strSyncSecret As String) As String
 
             'Check if the specified file path exists.
 
-            Dim strSendingSystemPath As String = strPhysicalFilePath
-            If Not System.IO.Directory.Exists(strSendingSystemPath) Then
-                System.IO.Directory.CreateDirectory(strSendingSystemPath)
+            If Not System.IO.Directory.Exists(strPhysicalFilePath) Then
+                System.IO.Directory.CreateDirectory(strPhysicalFilePath)
             End If
             If System.IO.File.Exists(strDocumentFilename) Then
                 'reset the file to empty
@@ -711,17 +710,16 @@ ByVal strSyncSecret As String) As String
 
     Private Shared Function XMLToDictionary(ByVal strXML As String) As Dictionary(Of String, String)
 
-        Dim strTValue As New StringBuilder
         Dim xmlDoc = New XmlDocument
         xmlDoc.LoadXml(strXML)
         Dim nodeX = xmlDoc.SelectNodes("VFPData")
-        Dim strAttr As Object = New Dictionary(Of String, String)
-        Dim strName, strValue
+        Dim strAttr As New Dictionary(Of String, String)
+        Dim strName, strValue As String
 
         For Each vfpnode As XmlNode In nodeX
             For Each nodetable As XmlNode In vfpnode
                 For Each node As XmlNode In nodetable.ChildNodes
-                    strName = node.Name.ToString
+                    strName = node.Name
                     strValue = node.InnerText
 
                     strAttr.Add(strName, strValue.Trim)
@@ -801,15 +799,11 @@ ByVal strSyncSecret As String) As String
             pAPI.SetRoute(sroute)
             Dim response = pAPI.SendRequest
             If TypeOf (response) Is Dictionary(Of String, Object) And response.containskey("record") Then
-                Dim dctReg = New Dictionary(Of String, Object)
-                dctReg = response.item("record")
+                Dim dctReg As Dictionary(Of String, Object) = response.item("record")
                 If dctReg.ContainsKey("row") Then
-                    Dim dctRow = New Dictionary(Of String, Object)
-                    dctRow = dctReg.Item("row")
-                    Dim rsystem As New ArrayList
-                    Dim ssystem As New ArrayList
-                    rsystem = dctRow.Item("receiving_systems")
-                    ssystem = dctRow.Item("sending_systems")
+                    Dim dctRow As Dictionary(Of String, Object) = dctReg.Item("row")
+                    Dim rsystem As ArrayList = dctRow.Item("receiving_systems")
+                    Dim ssystem As ArrayList = dctRow.Item("sending_systems")
                     If rsystem.Count > 0 Then
 
 
