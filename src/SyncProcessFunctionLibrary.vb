@@ -96,7 +96,7 @@ Public Class SyncProcessFunctionLibrary
     Public Function GetRegistrationInfo(ByVal inSerialno As String) As String
 
         GetRegistrationInfo = ""
-        Dim strueString As New StringBuilder
+        Dim xmlString As New StringBuilder
         Dim rsValue As String = ""
         Try
             Dim sroute As String = "/systems/" & inSerialno & "/registration"
@@ -110,23 +110,23 @@ Public Class SyncProcessFunctionLibrary
             If TypeOf (response) Is Dictionary(Of String, Object) And response.containskey("record") Then
 
 
-                strueString.AppendLine("<?xml version=""1.0""?><VFPData>")
-                strueString.AppendLine("<table>")
+                xmlString.AppendLine("<?xml version=""1.0""?><VFPData>")
+                xmlString.AppendLine("<table>")
                 For Each kvp As KeyValuePair(Of String, Object) In response("record")
 
                     If IsNothing(kvp.Value) Then
-                        strueString.AppendFormat("<{0}>{1}</{0}>", kvp.Key, Trim(rsValue)).AppendLine()
+                        xmlString.AppendFormat("<{0}>{1}</{0}>", kvp.Key, Trim(rsValue)).AppendLine()
                     Else
-                        strueString.AppendFormat("<{0}>{1}</{0}>", kvp.Key, Trim(kvp.Value)).AppendLine()
+                        xmlString.AppendFormat("<{0}>{1}</{0}>", kvp.Key, Trim(kvp.Value)).AppendLine()
                     End If
                 Next
-                strueString.AppendLine("</table>")
-                strueString.AppendLine("</VFPData>")
+                xmlString.AppendLine("</table>")
+                xmlString.AppendLine("</VFPData>")
             ElseIf response.count = 0 Then
 
-                strueString.AppendLine("<?xml version=""1.0""?><VFPData/>")
+                xmlString.AppendLine("<?xml version=""1.0""?><VFPData/>")
             End If
-            GetRegistrationInfo = strueString.ToString
+            GetRegistrationInfo = xmlString.ToString
 
         Catch ex As System.Exception
 
@@ -186,7 +186,7 @@ Public Class SyncProcessFunctionLibrary
     Public Function SyncFamilyInfo(ByVal inSerialno As String, ByVal inAction As String, ByVal inSyncCycleID As String, ByVal inSyncSecret As String) As String
 
         SyncFamilyInfo = ""
-        Dim strueString As New StringBuilder
+        Dim xmlString As New StringBuilder
         Dim rsValue As String = ""
         Try
             Dim sroute As String = "/systems/" & inSerialno & "/sync-family-info/" & inAction
@@ -197,26 +197,26 @@ Public Class SyncProcessFunctionLibrary
             Dim response = pAPI.SendRequest
 
             If TypeOf (response) Is Dictionary(Of String, Object) And response.containskey("records") Then
-                strueString.AppendLine("<?xml version=""1.0""?><VFPData>")
+                xmlString.AppendLine("<?xml version=""1.0""?><VFPData>")
                 For Each kdct As Object In response("records")
-                    strueString.AppendLine("<table>")
+                    xmlString.AppendLine("<table>")
                     For Each kvp As KeyValuePair(Of String, Object) In kdct
 
                         If IsNothing(kvp.Value) Then
-                            strueString.AppendFormat("<{0}>{1}</{0}>", kvp.Key, Trim(rsValue)).AppendLine()
+                            xmlString.AppendFormat("<{0}>{1}</{0}>", kvp.Key, Trim(rsValue)).AppendLine()
                         Else
-                            strueString.AppendFormat("<{0}>{1}</{0}>", kvp.Key, Trim(kvp.Value)).AppendLine()
+                            xmlString.AppendFormat("<{0}>{1}</{0}>", kvp.Key, Trim(kvp.Value)).AppendLine()
                         End If
                     Next
-                    strueString.AppendLine("</table>")
+                    xmlString.AppendLine("</table>")
                 Next
 
-                strueString.AppendLine("</VFPData>")
+                xmlString.AppendLine("</VFPData>")
             ElseIf response.count = 0 Then
 
-                strueString.AppendLine("<?xml version=""1.0""?><VFPData/>")
+                xmlString.AppendLine("<?xml version=""1.0""?><VFPData/>")
             End If
-            SyncFamilyInfo = strueString.ToString
+            SyncFamilyInfo = xmlString.ToString
 
 
 
@@ -230,7 +230,7 @@ Public Class SyncProcessFunctionLibrary
     Public Function UploadTransactions(ByVal inSerialno As String, ByVal intransaction As String, ByVal inSyncCycleID As String, ByVal inSyncSecret As String) As String
 
         UploadTransactions = ""
-        Dim blnReturnValue As String = ""
+        Dim strReturnCode As String = ""
         Dim sroute As String = "/systems/" & inSerialno & "/sync/transactions"
         Try
             Dim pAPI As New PPSAPIBase(sPPSSync & sroute, inSerialno, inSyncCycleID, inSyncSecret, "POST")
@@ -244,10 +244,10 @@ Public Class SyncProcessFunctionLibrary
             Dim response = pAPI.SendRequest
             If TypeOf (response) Is Dictionary(Of String, Object) Then
                 If response("success") Then
-                    blnReturnValue = "1"
+                    strReturnCode = "1"
                 End If
             End If
-            UploadTransactions = blnReturnValue
+            UploadTransactions = strReturnCode
         Catch ex As System.Exception
 
             If debugmode = "1" Then WriteToFile("Exception = :" & ex.Message.ToString & ":", "uploadtranslog")
@@ -416,7 +416,7 @@ Public Class SyncProcessFunctionLibrary
         DownloadTransactions = ""
         Dim objAESEncrypt = New AESEncrypt
         Dim strTValue As String = ""
-        Dim strueString As New StringBuilder
+        Dim xmlString As New StringBuilder
         Dim sroute As String = "/systems/" & inSerialno & "/sync/transactions"
         Try
             Dim pAPI As New PPSAPIBase(sPPSSync & sroute, inSerialno, inSyncCycleID, inSyncSecret, "GET")
@@ -430,26 +430,26 @@ Public Class SyncProcessFunctionLibrary
             If TypeOf (response) Is Dictionary(Of String, Object) And response.containskey("records") Then
 
 
-                strueString.AppendLine("<?xml version=""1.0""?><VFPData>")
+                xmlString.AppendLine("<?xml version=""1.0""?><VFPData>")
                 For Each kdct As Object In response("records")
-                    strueString.AppendLine("<table>")
+                    xmlString.AppendLine("<table>")
                     For Each kvp As KeyValuePair(Of String, Object) In kdct
 
                         If IsNothing(kvp.Value) Then
-                            strueString.AppendFormat("<{0}>{1}</{0}>", kvp.Key, Trim(strTValue)).AppendLine()
+                            xmlString.AppendFormat("<{0}>{1}</{0}>", kvp.Key, Trim(strTValue)).AppendLine()
                         Else
-                            strueString.AppendFormat("<{0}>{1}</{0}>", kvp.Key, Trim(kvp.Value)).AppendLine()
+                            xmlString.AppendFormat("<{0}>{1}</{0}>", kvp.Key, Trim(kvp.Value)).AppendLine()
                         End If
                     Next
-                    strueString.AppendLine("</table>")
+                    xmlString.AppendLine("</table>")
                 Next
 
-                strueString.AppendLine("</VFPData>")
+                xmlString.AppendLine("</VFPData>")
             ElseIf response.count = 0 Then
 
-                strueString.AppendLine("<?xml version=""1.0""?><VFPData/>")
+                xmlString.AppendLine("<?xml version=""1.0""?><VFPData/>")
             End If
-            DownloadTransactions = strueString.ToString
+            DownloadTransactions = xmlString.ToString
             DownloadTransactions = objAESEncrypt.AESZEncrypt(DownloadTransactions)
 
         Catch ex As System.Exception
@@ -462,7 +462,7 @@ Public Class SyncProcessFunctionLibrary
         DownloadDocuments = ""
         Dim objAESEncrypt = New AESEncrypt
         Dim strTValue As String = ""
-        Dim strueString As New StringBuilder
+        Dim xmlString As New StringBuilder
         Dim sroute As String = "/systems/" & inSerialno & "/sync/document-transactions"
         Try
             Dim pAPI As New PPSAPIBase(sPPSSync & sroute, inSerialno, inSyncCycleID, inSyncSecret, "GET")
@@ -476,26 +476,26 @@ Public Class SyncProcessFunctionLibrary
             If TypeOf (response) Is Dictionary(Of String, Object) And response.containskey("records") Then
 
 
-                strueString.AppendLine("<?xml version=""1.0""?><VFPData>")
+                xmlString.AppendLine("<?xml version=""1.0""?><VFPData>")
                 For Each kdct As Object In response("records")
-                    strueString.AppendLine("<table>")
+                    xmlString.AppendLine("<table>")
                     For Each kvp As KeyValuePair(Of String, Object) In kdct
 
                         If IsNothing(kvp.Value) Then
-                            strueString.AppendFormat("<{0}>{1}</{0}>", kvp.Key, Trim(strTValue)).AppendLine()
+                            xmlString.AppendFormat("<{0}>{1}</{0}>", kvp.Key, Trim(strTValue)).AppendLine()
                         Else
-                            strueString.AppendFormat("<{0}>{1}</{0}>", kvp.Key, Trim(kvp.Value)).AppendLine()
+                            xmlString.AppendFormat("<{0}>{1}</{0}>", kvp.Key, Trim(kvp.Value)).AppendLine()
                         End If
                     Next
-                    strueString.AppendLine("</table>")
+                    xmlString.AppendLine("</table>")
                 Next
 
-                strueString.AppendLine("</VFPData>")
+                xmlString.AppendLine("</VFPData>")
             ElseIf response.count = 0 Then
 
-                strueString.AppendLine("<?xml version=""1.0""?><VFPData/>")
+                xmlString.AppendLine("<?xml version=""1.0""?><VFPData/>")
             End If
-            DownloadDocuments = strueString.ToString
+            DownloadDocuments = xmlString.ToString
             DownloadDocuments = objAESEncrypt.AESZEncrypt(DownloadDocuments)
         Catch ex As System.Exception
 
@@ -617,13 +617,13 @@ ByVal strSyncSecret As String) As String
         Dim strReturnCode As String = ""
 
         Try
-            Dim strCreationParameters As Dictionary(Of String, String) = XMLToDictionary(strXMLFileData)
+            Dim dctCreationParameters As Dictionary(Of String, String) = XMLToDictionary(strXMLFileData)
 
-            Dim strName As String = strCreationParameters("name") 'From the Dictionary the name of the document to be created here.
-            Dim strFilePath As String = strCreationParameters("file_path") ' The relative location of where the document will be created.
-            Dim strMimeType As String = strCreationParameters("mime_type") ' The mimetype set for the document as it was uploaded.
-            Dim intChunkSize As Integer = Integer.Parse(strCreationParameters("chunk_size")) 'The number of bytes to download and create the file.
-            Dim intFileSize As Integer = Integer.Parse(strCreationParameters("file_size")) 'The total size of the file to be created.
+            Dim strName As String = dctCreationParameters("name") 'From the Dictionary the name of the document to be created here.
+            Dim strFilePath As String = dctCreationParameters("file_path") ' The relative location of where the document will be created.
+            Dim strMimeType As String = dctCreationParameters("mime_type") ' The mimetype set for the document as it was uploaded.
+            Dim intChunkSize As Integer = Integer.Parse(dctCreationParameters("chunk_size")) 'The number of bytes to download and create the file.
+            Dim intFileSize As Integer = Integer.Parse(dctCreationParameters("file_size")) 'The total size of the file to be created.
 
             Dim strDocumentFilename As String = System.IO.Path.Combine(strPPSDocumentPath, strFilePath, strName)
             Dim strPhysicalFilePath As String = System.IO.Path.Combine(strPPSDocumentPath, strFilePath)
@@ -652,12 +652,12 @@ ByVal strSyncSecret As String) As String
                 End Using
             End If
 
-            Dim getDocumentAPIReturns = New PPSAPIBase(sPPSSync & String.Format("/systems/{0}/sender/{1}/documents/{2}/chunk", strReceiverID, strSendingID, strDocumentTransactionID), strReceiverID, strSyncCycleID, strSyncSecret, "GET")
-            getDocumentAPIReturns.SetEndpoint(sPPSSync)
-            getDocumentAPIReturns.SetTokens(My.Settings.consumer_token, My.Settings.consumer_secret, My.Settings.token, My.Settings.token_secret)
-            getDocumentAPIReturns.SetRoute(String.Format("/systems/{0}/sender/{1}/documents/{2}/chunk", strReceiverID, strSendingID, strDocumentTransactionID))
-            getDocumentAPIReturns.SetContentType(strMimeType) 'set the mimetype to set for the document created.
-            getDocumentAPIReturns.ReturnTypeByte(True) 'Set to download the document chunks every time uptil the total file size has been downloaded
+            Dim getDocumentAPI = New PPSAPIBase(sPPSSync & String.Format("/systems/{0}/sender/{1}/documents/{2}/chunk", strReceiverID, strSendingID, strDocumentTransactionID), strReceiverID, strSyncCycleID, strSyncSecret, "GET")
+            getDocumentAPI.SetEndpoint(sPPSSync)
+            getDocumentAPI.SetTokens(My.Settings.consumer_token, My.Settings.consumer_secret, My.Settings.token, My.Settings.token_secret)
+            getDocumentAPI.SetRoute(String.Format("/systems/{0}/sender/{1}/documents/{2}/chunk", strReceiverID, strSendingID, strDocumentTransactionID))
+            getDocumentAPI.SetContentType(strMimeType) 'set the mimetype to set for the document created.
+            getDocumentAPI.ReturnTypeByte(True) 'Set to download the document chunks every time uptil the total file size has been downloaded
 
             Dim fileOffset As Integer = 0
             Dim allPartsDownloaded As Boolean = True
@@ -668,8 +668,8 @@ ByVal strSyncSecret As String) As String
                         Dim startByte As Integer = fileOffset
                         Dim endByte As Integer = Math.Min(intFileSize, fileOffset + intChunkSize)
 
-                        getDocumentAPIReturns.AddRangeHeaders(startByte, endByte)
-                        Dim response As Byte() = getDocumentAPIReturns.SendRequest()
+                        getDocumentAPI.AddRangeHeaders(startByte, endByte)
+                        Dim response As Byte() = getDocumentAPI.SendRequest()
                         If response Is Nothing Then
                             allPartsDownloaded = False
                             Try
@@ -712,27 +712,27 @@ ByVal strSyncSecret As String) As String
 
         Dim xmlDoc = New XmlDocument
         xmlDoc.LoadXml(strXML)
-        Dim nodeX = xmlDoc.SelectNodes("VFPData")
-        Dim strAttr As New Dictionary(Of String, String)
+        Dim vfpDataNodes = xmlDoc.SelectNodes("VFPData")
+        Dim dctValues As New Dictionary(Of String, String)
         Dim strName, strValue As String
 
-        For Each vfpnode As XmlNode In nodeX
+        For Each vfpnode As XmlNode In vfpDataNodes
             For Each nodetable As XmlNode In vfpnode
                 For Each node As XmlNode In nodetable.ChildNodes
                     strName = node.Name
                     strValue = node.InnerText
 
-                    strAttr.Add(strName, strValue.Trim)
+                    dctValues.Add(strName, strValue.Trim)
                 Next
             Next
         Next
-        Return strAttr
+        Return dctValues
     End Function
 
     Public Function EndSyncCycle(ByVal inSerialno As String, ByVal inSyncCycleID As String, ByVal inSyncSecret As String) As String
 
         EndSyncCycle = ""
-        Dim blnReturnValue As String = ""
+        Dim strReturnCode As String = ""
         Dim sroute As String = "/systems/" & inSerialno & "/end-sync-cycle"
         Try
             Dim pAPI As New PPSAPIBase(sPPSSync & sroute, inSerialno, inSyncCycleID, inSyncSecret, "GET")
@@ -742,10 +742,10 @@ ByVal strSyncSecret As String) As String
             Dim response = pAPI.SendRequest
             If TypeOf (response) Is Dictionary(Of String, Object) Then
                 If response("success") Then
-                    blnReturnValue = "1"
+                    strReturnCode = "1"
                 End If
             End If
-            EndSyncCycle = blnReturnValue
+            EndSyncCycle = strReturnCode
         Catch ex As System.Exception
 
             If debugmode = "1" Then WriteToFile("Exception = :" & ex.Message.ToString & ":", "synccyclelog")
@@ -788,8 +788,8 @@ ByVal strSyncSecret As String) As String
     Public Function GetRegFamilyInfo(ByVal inSerialno As String, ByVal inAction As String) As String
 
         GetRegFamilyInfo = ""
-        Dim ssystemstring As New StringBuilder
         Dim rssystemstring As New StringBuilder
+        Dim ssystemstring As New StringBuilder
         Dim strTValue As String = ""
         Dim sroute As String = "/admin/registration/" & inSerialno & "/sync"
         Try
@@ -807,34 +807,11 @@ ByVal strSyncSecret As String) As String
                     If rsystem.Count > 0 Then
 
 
-                        ssystemstring.AppendLine("<?xml version=""1.0""?><VFPData>")
+                        rssystemstring.AppendLine("<?xml version=""1.0""?><VFPData>")
                         For Each rsl In rsystem
 
-                            ssystemstring.AppendLine("<table>")
-                            For Each kvp As KeyValuePair(Of String, Object) In rsl
-
-                                If IsNothing(kvp.Value) Then
-                                    ssystemstring.AppendFormat("<{0}>{1}</{0}>", kvp.Key, strTValue).AppendLine()
-                                Else
-                                    ssystemstring.AppendFormat("<{0}>{1}</{0}>", kvp.Key, kvp.Value.ToString).AppendLine()
-                                End If
-                            Next
-                            ssystemstring.AppendLine("</table>")
-                        Next
-
-                        ssystemstring.AppendLine("</VFPData>")
-                    Else
-                        ssystemstring.AppendLine("<?xml version=""1.0""?><VFPData/>")
-                    End If
-
-                    If ssystem.Count > 0 Then
-
-
-                        rssystemstring.AppendLine("<?xml version=""1.0""?><VFPData>")
-                        For Each ssl In ssystem
-
                             rssystemstring.AppendLine("<table>")
-                            For Each kvp As KeyValuePair(Of String, Object) In ssl
+                            For Each kvp As KeyValuePair(Of String, Object) In rsl
 
                                 If IsNothing(kvp.Value) Then
                                     rssystemstring.AppendFormat("<{0}>{1}</{0}>", kvp.Key, strTValue).AppendLine()
@@ -850,14 +827,37 @@ ByVal strSyncSecret As String) As String
                         rssystemstring.AppendLine("<?xml version=""1.0""?><VFPData/>")
                     End If
 
+                    If ssystem.Count > 0 Then
+
+
+                        ssystemstring.AppendLine("<?xml version=""1.0""?><VFPData>")
+                        For Each ssl In ssystem
+
+                            ssystemstring.AppendLine("<table>")
+                            For Each kvp As KeyValuePair(Of String, Object) In ssl
+
+                                If IsNothing(kvp.Value) Then
+                                    ssystemstring.AppendFormat("<{0}>{1}</{0}>", kvp.Key, strTValue).AppendLine()
+                                Else
+                                    ssystemstring.AppendFormat("<{0}>{1}</{0}>", kvp.Key, kvp.Value.ToString).AppendLine()
+                                End If
+                            Next
+                            ssystemstring.AppendLine("</table>")
+                        Next
+
+                        ssystemstring.AppendLine("</VFPData>")
+                    Else
+                        ssystemstring.AppendLine("<?xml version=""1.0""?><VFPData/>")
+                    End If
+
 
                 End If
             End If
 
             If UCase(inAction) = "UPLOAD" Then
-                GetRegFamilyInfo = ssystemstring.ToString
-            Else
                 GetRegFamilyInfo = rssystemstring.ToString
+            Else
+                GetRegFamilyInfo = ssystemstring.ToString
 
             End If
 
